@@ -484,9 +484,10 @@ Public Class clsDayLog
                 CloseLogFile()
 
                 ' We need to see if a new logfile must be created
-                ' If it must be created, then OpenLogFile() will create it and write the header to it
+                ' If it must be created, then OpenLogFile() will create it and write the header to it;
+                ' an existing day's file is kept as it is, without a second header.
                 If OpenLogFile(BuildLogFilePath(), FileMode.OpenOrCreate) Then
-                    WriteFileHeader()
+                    If mStreamOutput.Length = 0 Then WriteFileHeader()
                     CloseLogFile()
                 End If
 
