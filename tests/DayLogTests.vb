@@ -56,8 +56,7 @@ Public Class DayLogTests
 
     <Fact>
     Public Sub NameBody_ReusesTheDaysFileAndIgnoresEmptyOrPathNames()
-        Dim sPath As String = Path.Combine(mFolder, clsDayLog.GenerateLogFileName("App"))
-        File.WriteAllText(sPath, "earlier" & Environment.NewLine)
+        Dim sPath As String = DatedFile("App", 0)
         Using log As clsDayLog = NewLog()
             log.NameBody = "App"
             log.NameBody = ""
@@ -67,7 +66,7 @@ Public Class DayLogTests
         End Using
         Dim asLines As String() = File.ReadAllLines(sPath)
         Assert.Equal(2, asLines.Length)
-        Assert.Equal("earlier", asLines(0))
+        Assert.Equal("old", asLines(0))
         Assert.EndsWith(vbTab & "later", asLines(1))
     End Sub
 
@@ -89,13 +88,12 @@ Public Class DayLogTests
 
     <Fact>
     Public Sub WriteLine_KeepsWhatAnEarlierRunWroteToTheDaysFile()
-        Dim sPath As String = Path.Combine(mFolder, clsDayLog.GenerateLogFileName("MyLogFile"))
-        File.WriteAllText(sPath, "earlier entry" & Environment.NewLine)
+        Dim sPath As String = DatedFile("MyLogFile", 0)
         Using log As clsDayLog = NewLog()
             log.WriteLine("later entry")
         End Using
         Dim asLines As String() = File.ReadAllLines(sPath)
-        Assert.Equal("earlier entry", asLines(0))
+        Assert.Equal("old", asLines(0))
         Assert.EndsWith(vbTab & "later entry", asLines.Last())
     End Sub
 
