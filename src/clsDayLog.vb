@@ -250,9 +250,11 @@ Public Class clsDayLog
             Return mOutputDirectory
         End Get
         Set(ByVal value As String)
-            ' No need to restart the log file nor check for AutoDelete() because the OutputDirectory has changed
+            ' A new directory restarts the log file: the next WriteLine opens the day's file there
+            ' and checks for AutoDelete(), as on the first write of a day.
             If value IsNot Nothing AndAlso Not value.Equals(String.Empty) Then
                 mOutputDirectory = value
+                mDateLastChecked = DateTime.MinValue
                 If mOutputDirectory.EndsWith(System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
                     ' Removes the trailing separator so BuildLogFilePath does not double it.
                     mOutputDirectory = mOutputDirectory.Remove(mOutputDirectory.Length - 1, 1)

@@ -40,7 +40,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub NameBody_StartsTheDaysFileWithItsHeaderInFilePath()
+    Public Sub NameBody_StartsTheDaysFileWithItsHeaderInFilePathAndFilePathMovesIt()
         Using log As New clsDayLog()
             log.FilePath = mFolder & Path.DirectorySeparatorChar
             log.NameBody = "App"
@@ -51,6 +51,13 @@ Public Class DayLogTests
             Dim asLines As String() = File.ReadAllLines(sExpected)
             Assert.Contains("#     " & sExpected, asLines)
             Assert.Contains("# Application Name: App", asLines)
+
+            Dim sOther As String = Directory.CreateDirectory(Path.Combine(mFolder, "other")).FullName
+            log.WriteLine("first")
+            log.FilePath = sOther
+            log.WriteLine("second")
+            Assert.Equal(Path.Combine(sOther, clsDayLog.GenerateLogFileName("App")), log.FileName)
+            Assert.EndsWith(vbTab & "second", Entries(log.FileName).Single())
         End Using
     End Sub
 
