@@ -178,9 +178,9 @@ Public Class clsDayLog
 
             sYear = dtDelta.Year.ToString(Globalization.CultureInfo.InvariantCulture())
             sMonth = dtDelta.Month.ToString(Globalization.CultureInfo.InvariantCulture())
-            sMonth = sMonth.PadLeft(2, CType("0", Char))
+            sMonth = sMonth.PadLeft(2, "0"c)
             sDay = dtDelta.Day.ToString(Globalization.CultureInfo.InvariantCulture())
-            sDay = sDay.PadLeft(2, CType("0", Char))
+            sDay = sDay.PadLeft(2, "0"c)
 
             ' Builds the same yyyyMMdd form as GenerateLogFileName so the compare below stays
             ' valid.
@@ -207,7 +207,7 @@ Public Class clsDayLog
                         ' was opened at least once. The deletion note goes into the current
                         ' day's file.
                         If OpenLogFile(mFullLogFilePath, FileMode.Append) Then
-                            mListWriter.WriteLine(DateTime.Now.TimeOfDay.ToString & ControlChars.Tab & "Deleted " & fiFile.FullName.ToString)
+                            mListWriter.WriteLine(DateTime.Now.TimeOfDay.ToString & ControlChars.Tab & "Deleted " & fiFile.FullName)
                             CloseLogFile()
                         End If
                         mDateLastChecked = DateTime.Today
@@ -467,7 +467,7 @@ Public Class clsDayLog
                 Dim asParts As String()
                 ' The assembly's full name starts with its simple name before the first comma,
                 ' and that name is used as the name body.
-                asParts = Reflection.Assembly.GetExecutingAssembly.ToString.Split(CChar(","))
+                asParts = Reflection.Assembly.GetExecutingAssembly.ToString.Split(","c)
                 If asParts.Length = 0 Then
                     ' An error occurred
                     Exit Sub
@@ -504,7 +504,7 @@ Public Class clsDayLog
                 sEntryType = CInt(lEntryType).ToString
                 ' Pads the numeric type to two digits, e.g. LOGBIT_USER_ACTION (1) is written
                 ' as "01" and LOGBIT_ERROR as "10".
-                sEntryType = sEntryType.PadLeft(2, CType("0", Char))
+                sEntryType = sEntryType.PadLeft(2, "0"c)
 
                 ' Error entries are never truncated. Other entries longer than mMaxLogLength
                 ' (16384 by default) keep their first 16384 characters plus a marker.
