@@ -118,13 +118,11 @@ Public Class clsDayLog
     ''' <remarks></remarks>
     Public Shared Function GenerateLogFileName(ByVal Name As String) As String
         Const DATEMASK As String = "yyyyMMdd"
-        Dim dtToday As DateTime
         Dim sYMD As String
 
-        dtToday = DateTime.Today
         ' The invariant culture keeps the date as Gregorian digits in any current culture. For
         ' example, 26 Oct 2010 gives "MyLogFile_20101026.txt".
-        sYMD = dtToday.ToString(DATEMASK, Globalization.CultureInfo.InvariantCulture())
+        sYMD = DateTime.Today.ToString(DATEMASK, Globalization.CultureInfo.InvariantCulture())
 
         Return (Name & "_" & sYMD & ".txt")
     End Function
@@ -136,13 +134,9 @@ Public Class clsDayLog
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function BuildLogFilePath() As String
-        Dim sPath As String
-
         ' mOutputDirectory is always stored without a trailing separator, so the separator is
         ' added exactly once here.
-        sPath = mOutputDirectory & Path.DirectorySeparatorChar & GenerateLogFileName(mNameBody)
-
-        Return sPath
+        Return mOutputDirectory & Path.DirectorySeparatorChar & GenerateLogFileName(mNameBody)
     End Function ' End Function BuildLogFilePath()
 
     Private Sub AutoDelete(ByVal iDaysToKeep As Integer)
@@ -157,7 +151,6 @@ Public Class clsDayLog
 
         Dim sYMDOfFileDelta As String
         Dim sMatchName As String
-        Dim dtToday As DateTime
         Dim dtDelta As DateTime
 
         ' Without a name body the search pattern would become "_*.txt" and match unrelated
@@ -170,11 +163,9 @@ Public Class clsDayLog
             ' A negative count is treated as the same number of days.
             iDaysToKeep = Math.Abs(iDaysToKeep)
 
-            dtToday = DateTime.Today
-
             ' Subtracting whole days from the OLE Automation date moves the calendar date back
             ' by iDaysToKeep days.
-            dtDelta = DateTime.FromOADate(dtToday.ToOADate() - iDaysToKeep)
+            dtDelta = DateTime.FromOADate(DateTime.Today.ToOADate() - iDaysToKeep)
 
             sYear = dtDelta.Year.ToString(Globalization.CultureInfo.InvariantCulture())
             sMonth = dtDelta.Month.ToString(Globalization.CultureInfo.InvariantCulture())
